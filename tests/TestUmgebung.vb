@@ -1,0 +1,43 @@
+Imports Mono.Data.Sqlite
+
+''' <summary>
+''' Starts the SQL Server stand-in in this process, on a free port with a fresh SQLite file, and
+''' points the program's settings at it.
+''' </summary>
+Friend Module TestUmgebung
+    Friend Function StandinStarten() As String
+        Dim sDatei As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Dim oServer As New SqlServer.TdsServer(0, sDatei)
+        oServer.Start()
+        Dim oSettings As Global.EdokaAvaloqBridge.My.MySettings = Global.EdokaAvaloqBridge.My.MySettings.Default
+        oSettings("ConnectionString_EDOKA") = "Data Source=127.0.0.1," & oServer.Port & ";Initial Catalog=EDOKA;User ID=edoka;Password=edoka"
+        oSettings("ConnectionString_EDOKAJournale") = "Data Source=127.0.0.1," & oServer.Port & ";Initial Catalog=EDOKA_Journale;User ID=edoka;Password=edoka"
+        oSettings("ConnectionString_AVQ") = "Data Source=" & sDatei & ".avq"
+        oSettings("Check_Timerintervall") = 600000
+        oSettings("DebugMode") = "False"
+        oSettings("DebugFile") = sDatei & ".log"
+        oSettings("MailEmpfaenger") = "edoka@localhost"
+        oSettings("UseORetvalue") = "True"
+        Sql(sDatei, "INSERT INTO applikation (applikationnr) VALUES (16)")
+        Return sDatei
+    End Function
+
+    Friend Function Sql(ByVal sDatei As String, ByVal sSql As String) As DataTable
+        Dim dtResult As New DataTable
+        Using con As New SqliteConnection("Data Source=" & sDatei & ";Default Timeout=10")
+            Call New SqliteDataAdapter(sSql, con).Fill(dtResult)
+        End Using
+        Return dtResult
+    End Function
+
+    ''' <summary>
+    ''' Starts the service as Sub Main does.
+    ''' </summary>
+    Friend Class TestDienst
+        Inherits EdokaJobService
+
+        Friend Sub Starten()
+            OnStart(New String() {""})
+        End Sub
+    End Class
+End Module
