@@ -10,6 +10,7 @@ Public Class AvaloqDatabase
     Private clslog As New clsLog
 
     Public Sub Get_Edoka_data()
+        EDOKA_Data.Rows.Clear()
         Dim selectCommand As New SqlClient.SqlCommand
         Dim cnnNorthAmerica As New SqlClient.SqlConnection(Globals.sConnectionString_edoka)
         Dim daNorthAmerica As New SqlClient.SqlDataAdapter(selectCommand)

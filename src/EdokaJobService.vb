@@ -170,6 +170,8 @@ Public Class EdokaJobService
         timerstopped = True
 
         Counter_Correct = 0
+        JobReturn = 0
+        MailBody = ""
 
         clslog.Writelog("Get Pendenten Dokument_Docm")
 
