@@ -2,7 +2,8 @@ Imports System.Data.SqlClient
 Imports System.Data.SqlTypes
 ''' <summary>
 ''' Base of the edokadb record classes. Without a connection provider an object works on a
-''' connection of its own to the journal database, which each call opens and closes.
+''' connection of its own, which each call opens and closes, with the journal connection string
+''' that Globals holds when the object is created.
 ''' </summary>
 Public MustInherit Class clsDBInteractionBase
     Implements edokadb.ICommonDBAccess
