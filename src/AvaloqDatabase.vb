@@ -85,6 +85,7 @@ Public Class AvaloqDatabase
             Throw New Exception("sp_avaloq_dokument_docm::" + selectCommand.CommandText + "::Error occured." + ex.Message, ex)
         Finally
             selectCommand.Dispose()
+            cnnNorthAmerica.Dispose()
         End Try
     End Sub
 

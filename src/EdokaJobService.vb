@@ -83,9 +83,15 @@ Public Class EdokaJobService
 
     ' The main entry point for the process
     Shared Sub Main()
-        ' Runs the job as a console process. OnStart is called directly and the loop only keeps
-        ' the process alive while timer threads do the work. OnStop never runs on this path.
+        ' Started by the service control manager, the service runtime takes over. Otherwise the job
+        ' runs as a console process: OnStart is called directly and the loop only keeps the process
+        ' alive while timer threads do the work; OnStop never runs on this path. Mono reports every
+        ' process as not interactive and starts services through mono-service, not through Main.
         Dim MyServices As New EdokaJobService()
+        If Not Environment.UserInteractive AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
+            System.ServiceProcess.ServiceBase.Run(MyServices)
+            Return
+        End If
         MyServices.OnStart(New String() {""})
         Do
             System.Threading.Thread.Sleep(2000)
@@ -114,7 +120,7 @@ Public Class EdokaJobService
         '
         'EdokaJobService
         '
-        Me.ServiceName = "EDKB19"
+        Me.ServiceName = "EDKB16ws"
     End Sub
 
 #End Region
@@ -132,9 +138,9 @@ Public Class EdokaJobService
         Globals.conn_edoka.sConnectionString = Globals.sConnectionString_edoka
 
         clslog.Writelog("Start EDKB16WS", 1)
-        clslog.Writelog("EDOKA-Connection: " & sConnectionString_edoka, 1)
-        clslog.Writelog("Journale-Connection: " & sConnectionString_journale, 1)
-        clslog.Writelog("Avaloq-Connection:" & sConnectionstring_Avaloq, 1)
+        clslog.Writelog("EDOKA-Connection: " & OhnePasswort(sConnectionString_edoka), 1)
+        clslog.Writelog("Journale-Connection: " & OhnePasswort(sConnectionString_journale), 1)
+        clslog.Writelog("Avaloq-Connection:" & OhnePasswort(sConnectionstring_Avaloq), 1)
         clslog.Writelog("Intervall in MS:" & CheckTimer.Interval.ToString, 1)
         clslog.Writelog("Debug:" & My.Settings.DebugMode, 1)
         clslog.Writelog("----", 1)
@@ -165,7 +171,7 @@ Public Class EdokaJobService
 
     Private Sub Verarbeiten(Optional ByVal ExpressUser As String = "")
         ' Stopping the timer keeps Elapsed from starting a second run while this one is busy. It
-        ' restarts only after the mail is sent.
+        ' restarts when the run ends, also when the run throws.
         CheckTimer.Stop()
         timerstopped = True
 
@@ -173,15 +179,29 @@ Public Class EdokaJobService
         JobReturn = 0
         MailBody = ""
 
-        clslog.Writelog("Get Pendenten Dokument_Docm")
+        Try
+            clslog.Writelog("Get Pendenten Dokument_Docm")
 
-        Get_Open_Datarows()
-        clslog.Writelog("Mail Versand")
-        ' JobReturn 1 selects the error report. The counter holds the number of records that
-        ' reached status 2.
-        db.Sendmail(My.Settings.MailEmpfaenger, JobReturn, Counter_Correct)
-        CheckTimer.Start()
+            Get_Open_Datarows()
+            clslog.Writelog("Mail Versand")
+            ' JobReturn 1 selects the error report. The counter holds the number of records that
+            ' reached status 2.
+            db.Sendmail(My.Settings.MailEmpfaenger, JobReturn, Counter_Correct)
+        Finally
+            CheckTimer.Start()
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' The connection string as the log shows it, without its password.
+    ''' </summary>
+    Private Function OhnePasswort(ByVal sConnectionString As String) As String
+        Dim csbVerbindung As New System.Data.Common.DbConnectionStringBuilder
+        csbVerbindung.ConnectionString = sConnectionString
+        csbVerbindung.Remove("Password")
+        csbVerbindung.Remove("Pwd")
+        Return csbVerbindung.ConnectionString
+    End Function
 
 
     ''' <summary>

@@ -41,8 +41,11 @@ Public Class clsLog
         ' Also echoed to the console, which shows when the job runs through Main.
         System.Console.WriteLine(Message)
         Globals.conn_journale.OpenConnection()
-        clsjournaleintrag.Insert()
-        Globals.conn_journale.CloseConnection(True)
+        Try
+            clsjournaleintrag.Insert()
+        Finally
+            Globals.conn_journale.CloseConnection(True)
+        End Try
 
     End Sub
 

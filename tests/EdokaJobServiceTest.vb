@@ -8,6 +8,8 @@ Public Class EdokaJobServiceTest
         Dim sLog As String = File.ReadAllText(sDatei & ".log")
         Assert.Contains("Start EDKB16WS", sLog)
         Assert.Contains("Open Journal", sLog)
+        Assert.Contains("EDOKA-Connection: ", sLog)
+        Assert.DoesNotContain("password", sLog.ToLowerInvariant())
         Dim dtEintraege As DataTable = Sql(sDatei, "SELECT j.applikationnr, e.eintrag FROM journal j JOIN journaleintrag e ON e.journalnr = j.journalnr")
         Assert.Equal(1, dtEintraege.Rows.Count)
         Assert.Equal(16L, dtEintraege.Rows(0)("applikationnr"))
@@ -36,6 +38,7 @@ Public Class EdokaJobServiceTest
         Sql(sDatei, "INSERT INTO dokument_docm (dokument_docmnr, dokumentid) VALUES (1, 'DOK-1'), (2, 'DOK-2'), (3, 'DOK-3'), (4, 'DOK-4');" &
             "INSERT INTO avaloq_docm VALUES (1, 4711, 10, 'TRIG-1', 3, 1688, 5, 'Anweisung 1'), (2, 4712, 10, 'TRIG-2', 3, 1688, 5, 'Anweisung 2')," &
             " (3, 4713, 10, '', 3, 1688, 5, 'Anweisung 3')")
+        Dim iOffen As Integer = Data.OracleClient.OracleConnection.iOffeneVerbindungen
         Dim oDienst As New TestDienst
         oDienst.Starten()
 
@@ -46,8 +49,10 @@ Public Class EdokaJobServiceTest
             Threading.Thread.Sleep(500)
             dtMails = Sql(sDatei, "SELECT betreff, meldung FROM mail ORDER BY mailnr")
         Next
-        CType(GetType(EdokaJobService).GetField("_CheckTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oDienst), Timers.Timer).Stop()
+        oDienst.Anhalten()
 
+        ' Each send closed its Avaloq session and connection.
+        Assert.Equal(iOffen, Data.OracleClient.OracleConnection.iOffeneVerbindungen)
         Dim dtStatus As DataTable = Sql(sDatei, "SELECT status FROM dokument_docm ORDER BY dokument_docmnr")
         Assert.Equal({2L, 2L, 1L, 1L}, dtStatus.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
         Assert.Equal({"i_obj_nr=4711; i_obj_type_id=10; i_trig_obj_id=TRIG-1; i_dok_typ_id=1688; i_dok_status_id=3; i_script_id=5; i_instructions=Anweisung 1",
@@ -67,5 +72,27 @@ Public Class EdokaJobServiceTest
         Assert.Equal("", dtMails.Rows(1)("betreff"))
         Assert.Equal("", dtMails.Rows(1)("meldung"))
         Assert.Equal("", MailBody)
+    End Sub
+
+    <Fact>
+    Public Sub EinLaufDerWirftHaeltDenJobNichtAn()
+        Dim sDatei As String = StandinStarten()
+        Global.EdokaAvaloqBridge.My.MySettings.Default("Check_Timerintervall") = 2000
+        ' Document 0's Avaloq data has no obj_nr, so the first run throws there before it reaches 1.
+        Sql(sDatei, "INSERT INTO dokument_docm (dokument_docmnr, dokumentid) VALUES (0, 'DOK-0'), (1, 'DOK-1');" &
+            "INSERT INTO avaloq_docm VALUES (0, NULL, 10, 'TRIG-0', 3, 1688, 5, 'Anweisung 0'), (1, 4711, 10, 'TRIG-1', 3, 1688, 5, 'Anweisung 1')")
+        Dim oDienst As New TestDienst
+        oDienst.Starten()
+
+        ' The next run sends document 1.
+        Dim dtStatus As DataTable = Sql(sDatei, "SELECT status FROM dokument_docm ORDER BY dokument_docmnr")
+        For i As Integer = 1 To 30
+            If CLng(dtStatus.Rows(1)(0)) = 2 Then Exit For
+            Threading.Thread.Sleep(500)
+            dtStatus = Sql(sDatei, "SELECT status FROM dokument_docm ORDER BY dokument_docmnr")
+        Next
+        oDienst.Anhalten()
+
+        Assert.Equal({1L, 2L}, dtStatus.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
     End Sub
 End Class

@@ -39,5 +39,12 @@ Friend Module TestUmgebung
         Friend Sub Starten()
             OnStart(New String() {""})
         End Sub
+
+        ''' <summary>
+        ''' Stops the private timer, so that no later run reaches the next test's stand-in.
+        ''' </summary>
+        Friend Sub Anhalten()
+            CType(GetType(EdokaJobService).GetField("_CheckTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Me), Timers.Timer).Stop()
+        End Sub
     End Class
 End Module

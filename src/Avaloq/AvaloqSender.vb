@@ -156,12 +156,12 @@ Namespace Avaloq
             objCmd.Parameters.Add(New OracleClient.OracleParameter("i_bu_id", OracleClient.OracleType.Int32)).Value = avqBuId
             Try
                 objConn.Open()
-                objCmd.ExecuteReader()
+                objCmd.ExecuteReader().Close()
             Catch ex As Exception
                 clslog.Writelog("- OpenSession Failed: " & ex.Message, 1)
                 If objConn.State = ConnectionState.Closed Then
                     objConn.Open()
-                    objCmd.ExecuteReader()
+                    objCmd.ExecuteReader().Close()
                 End If
             End Try
 
@@ -228,6 +228,14 @@ Namespace Avaloq
                         End If
                 End Select
 
+                ' The session ends with the call, and the connection is released.
+                objReader.Close()
+                objCmd.Parameters.Clear()
+                objCmd.CommandText = queryStringCloseSession
+                objCmd.ExecuteReader().Close()
+                objCmd.Dispose()
+                objConn.Close()
+                objConn.Dispose()
                 objConn = Nothing
 
 

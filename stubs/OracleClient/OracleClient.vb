@@ -24,11 +24,18 @@ Public Class OracleConnection
         End Get
     End Property
 
+    ''' <summary>
+    ''' The connections open on the host, as its session list would show them.
+    ''' </summary>
+    Public Shared iOffeneVerbindungen As Integer
+
     Public Sub Open()
+        If m_State = ConnectionState.Closed Then iOffeneVerbindungen += 1
         m_State = ConnectionState.Open
     End Sub
 
     Public Sub Close()
+        If m_State = ConnectionState.Open Then iOffeneVerbindungen -= 1
         m_State = ConnectionState.Closed
         bSession = False
     End Sub
