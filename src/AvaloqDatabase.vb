@@ -12,11 +12,11 @@ Public Class AvaloqDatabase
     Public Sub Get_Edoka_data()
         EDOKA_Data.Rows.Clear()
         Dim selectCommand As New SqlClient.SqlCommand
-        Dim cnnNorthAmerica As New SqlClient.SqlConnection(Globals.sConnectionString_edoka)
-        Dim daNorthAmerica As New SqlClient.SqlDataAdapter(selectCommand)
+        Dim cnnEdoka As New SqlClient.SqlConnection(Globals.sConnectionString_edoka)
+        Dim daEdoka As New SqlClient.SqlDataAdapter(selectCommand)
         selectCommand.CommandText = "sp_avaloq_document_docm"
         selectCommand.CommandType = CommandType.StoredProcedure
-        selectCommand.Connection = cnnNorthAmerica
+        selectCommand.Connection = cnnEdoka
         Try
             ' The last constructor argument is the parameter value. The same procedure runs with
             ' @fnkt 2 in Set_Status.
@@ -24,14 +24,14 @@ Public Class AvaloqDatabase
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@dokument_docmnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, 0))
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@status", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, 0))
             ' Fill opens and closes the connection itself when it finds it closed.
-            daNorthAmerica.Fill(EDOKA_Data)
+            daEdoka.Fill(EDOKA_Data)
         Catch ex As Exception
             clslog.Writelog("SP_Avaloq_Dokument_Docm 1: " & ex.Message, 1)
             ' The original exception stays reachable as InnerException.
             Throw New Exception("sp_avaloq_dokument_docm::" + selectCommand.CommandText + "::Error occured." + ex.Message, ex)
         Finally
             selectCommand.Dispose()
-            daNorthAmerica.Dispose()
+            daEdoka.Dispose()
         End Try
     End Sub
 
@@ -39,16 +39,16 @@ Public Class AvaloqDatabase
         ' Cleared first so that Rows(0) belongs to this record only.
         AVQ_Data.Rows.Clear()
         Dim selectCommand As New SqlClient.SqlCommand
-        Dim daNorthAmerica As New SqlClient.SqlDataAdapter(selectCommand)
-        Dim cnnNorthAmerica As New SqlClient.SqlConnection(sConnectionString_edoka)
+        Dim daEdoka As New SqlClient.SqlDataAdapter(selectCommand)
+        Dim cnnEdoka As New SqlClient.SqlConnection(sConnectionString_edoka)
         selectCommand.CommandText = "sp_avaloq_docm"
         selectCommand.CommandType = CommandType.StoredProcedure
-        selectCommand.Connection = cnnNorthAmerica
+        selectCommand.Connection = cnnEdoka
         Try
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@dokument_docmnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, dokument_docmnr))
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@dokumentid", SqlDbType.VarChar, 255, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, Dokumentid))
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@oreturn", SqlDbType.VarChar, 255, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, ""))
-            daNorthAmerica.Fill(AVQ_Data)
+            daEdoka.Fill(AVQ_Data)
             ' The output value is read only after Fill has run the procedure. DBNull.ToString
             ' gives "", so a null @oreturn counts as success.
             If selectCommand.Parameters("@oreturn").Value.ToString <> "" Then
@@ -68,24 +68,24 @@ Public Class AvaloqDatabase
     Public Sub Set_Status(ByVal dokument_docmnr As Integer, ByVal Status As Integer)
         AVQ_Data.Rows.Clear()
         Dim selectCommand As New SqlClient.SqlCommand
-        Dim cnnNorthAmerica As New SqlClient.SqlConnection(sConnectionString_edoka)
+        Dim cnnEdoka As New SqlClient.SqlConnection(sConnectionString_edoka)
         selectCommand.CommandText = "sp_avaloq_document_docm"
         selectCommand.CommandType = CommandType.StoredProcedure
-        selectCommand.Connection = cnnNorthAmerica
+        selectCommand.Connection = cnnEdoka
         Try
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@fnkt", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, 2))
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@dokument_docmnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, dokument_docmnr))
             selectCommand.Parameters.Add(New SqlClient.SqlParameter("@status", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, Status))
             ' ExecuteNonQuery needs an open connection, unlike Fill.
-            cnnNorthAmerica.Open()
+            cnnEdoka.Open()
             selectCommand.ExecuteNonQuery()
-            cnnNorthAmerica.Close()
+            cnnEdoka.Close()
         Catch ex As Exception
             clslog.Writelog("sp_avaloq_docm 2: " & ex.Message, 1)
             Throw New Exception("sp_avaloq_dokument_docm::" + selectCommand.CommandText + "::Error occured." + ex.Message, ex)
         Finally
             selectCommand.Dispose()
-            cnnNorthAmerica.Dispose()
+            cnnEdoka.Dispose()
         End Try
     End Sub
 
@@ -111,7 +111,6 @@ Public Class AvaloqDatabase
         Dim cmdCommand As New SqlClient.SqlCommand
         cmdCommand.CommandText = "dbo.SP_SendMail"
         cmdCommand.CommandType = CommandType.StoredProcedure
-        Dim m_dtEDOKA_Data As New System.Data.DataTable
         Dim ReturnCode As Boolean
         ' With a size set, longer input is cut: 255 characters for the address and subject, 1024
         ' for the message.
