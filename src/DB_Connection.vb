@@ -11,22 +11,19 @@ Public Class DB_Connection
             'Jobausführung
             'Oracle
             oread = File.OpenText(appPath & "edokaconn.cfg")
-            sConnectionString_edoka = CStr(oread.ReadLine)
-            sConnectionString_edoka = sConnectionString_edoka
+            sConnectionString_edoka = oread.ReadLine
             oread.Close()
 
 
             '//Jobausführung
             '//Oracle
             oread = File.OpenText(appPath & "journaleconn.cfg")
-            sConnectionString_journale = CStr(oread.ReadLine)
-            sConnectionString_journale = sConnectionString_journale
+            sConnectionString_journale = oread.ReadLine
             oread.Close()
 
             '//Avaloq 
             oread = File.OpenText(appPath & "avqconn.cfg")
-            sConnectionstring_Avaloq = CStr(oread.ReadLine)
-            sConnectionstring_Avaloq = sConnectionstring_Avaloq
+            sConnectionstring_Avaloq = oread.ReadLine
             oread.Close()
 
             Globals.conn_edoka.sConnectionString = Globals.sConnectionString_edoka

@@ -133,7 +133,7 @@ Public Class EdokaJobService
         sConnectionString_journale = My.Settings.ConnectionString_EDOKAJournale
         ' The interval is in milliseconds, so 60000 means a run one minute after the previous run
         ' finished.
-        CheckTimer.Interval = CType(My.Settings.Check_Timerintervall, Double)
+        CheckTimer.Interval = My.Settings.Check_Timerintervall
         Globals.conn_journale.sConnectionString = Globals.sConnectionString_journale
         Globals.conn_edoka.sConnectionString = Globals.sConnectionString_edoka
 
