@@ -202,7 +202,7 @@ Namespace Avaloq
             clslog.Writelog("- " & objCmd.Parameters(7).ParameterName & ": ", 0)
             clslog.Writelog("-", 0)
             clslog.Writelog("- Open", 0)
-            Try ' 2.7 Re-connect Avaloq
+            Try ' Re-connect Avaloq
                 ' The connection is normally still open from the session call and is reopened only
                 ' if it is closed.
                 If objConn.State = ConnectionState.Open Then
