@@ -41,10 +41,16 @@ Friend Module TestUmgebung
         End Sub
 
         ''' <summary>
-        ''' Stops the private timer, so that no later run reaches the next test's stand-in.
+        ''' Stops the private timer, so that no later run reaches the next test's stand-in. A run
+        ''' under way restarts the timer when it ends, so that end is awaited first.
         ''' </summary>
         Friend Sub Anhalten()
-            CType(GetType(EdokaJobService).GetField("_CheckTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Me), Timers.Timer).Stop()
+            Dim tmrCheck As Timers.Timer = CType(GetType(EdokaJobService).GetField("_CheckTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Me), Timers.Timer)
+            For i As Integer = 1 To 60
+                If tmrCheck.Enabled Then Exit For
+                Threading.Thread.Sleep(250)
+            Next
+            tmrCheck.Stop()
         End Sub
     End Class
 End Module
